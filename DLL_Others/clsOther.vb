@@ -49,7 +49,8 @@ Public Class clsOther
         col.Name = psDataProperty
         col.HeaderText = psHeader
         col.DataPropertyName = psDataProperty
-        col.Width = piWidth
+        ' A grid column is never narrower than its MinimumWidth, so a width of 0 gives that minimum.
+        col.Width = Math.Max(piWidth, col.MinimumWidth)
         col.Visible = pbVisible
         col.ReadOnly = pbReadOnly
         col.SortMode = pSortMode
