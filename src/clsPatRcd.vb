@@ -454,6 +454,10 @@ Public Class clsPatRcd
             Dim dtPrt As DataTable = dbPrintRpt.DataTable
             Dim dtPrtLog As New DataTable("Report")
 
+            pcmbPrintRpt.DisplayMember = "rptType_name_" & msLang
+            pcmbPrintRpt.ValueMember = "rptType_id"
+            pcmbPrintRpt.DataSource = dtPrt
+
         Catch ex As Exception
             EL.errLog(ex)
         End Try

@@ -1,6 +1,7 @@
 Imports System.Windows.Forms
 Imports DLL_Connection
 Imports DLL_Patient_Record
+Imports DLL_SQL
 Imports MySqlConnector
 Imports Xunit
 
@@ -28,5 +29,31 @@ Public Class PatRcdTests
         Assert.Equal({"R2", "R1"}, dv.Cast(Of DataRowView).Select(Function(r) r("reg_id").ToString))
         Assert.Equal("2024-03-01 10:00", dv(1)("reg_dt"))
         Assert.Equal(1, PatRcd("P1").refreshRcdList(, "2024").Count)
+    End Sub
+    <Fact>
+    Public Sub RePrintLogIsListedPerReportTypeAndCounted()
+        Dim rcd As clsPatRcd = PatRcd("P11")
+        Dim frm As New Form
+        Dim grd As New DataGridView With {.AllowUserToAddRows = False}
+        Dim cmb As New ComboBox
+        Dim lbl As New Label
+        frm.Controls.AddRange({grd, cmb, lbl})
+
+        Assert.True(rcd.insertPrintReport("2", "R11", "陳護士", "陈护士", "Nurse Chan"))
+        rcd.refreshPrint("R11", grd, cmb)
+        rcd.refreshPrint("R11", grd, cmb)
+
+        Assert.Equal({"rptType_id", "printRpt_dt", "printRpt_staff"}, grd.Columns.Cast(Of DataGridViewColumn).Select(Function(c) c.DataPropertyName))
+        Assert.Equal(3, cmb.Items.Count)
+        Assert.Equal("Sick leave certificate", cmb.GetItemText(cmb.Items(1)))
+
+        Assert.True(rcd.insertPrintReport("2", "R11", "陳護士", "陈护士", "Nurse Chan"))
+        Assert.Equal("2", New clsDB().sExReader(New clsSQL().fetchMaxRptCount("2", "R11"), "MAXCount"))
+        rcd.reloadPrint()
+        cmb.SelectedIndex = 1
+        rcd.selectPrint(cmb.SelectedValue, lbl)
+        Assert.Equal("2", lbl.Text)
+        rcd.selectPrint(1, lbl)
+        Assert.Equal("0", lbl.Text)
     End Sub
 End Class
