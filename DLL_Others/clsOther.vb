@@ -9,11 +9,13 @@ Public Class clsOther
 
     ''' <summary>
     ''' Undoes MariaDB's AES_ENCRYPT(text, key) stored as base64: AES-128-ECB with PKCS7 padding, the
-    ''' key folded into 16 bytes by XOR. Returns "" on error.
+    ''' key folded into 16 bytes by XOR. A name never stored (NULL, read as "") gives "", and so does an error.
     ''' </summary>
     Public Function AES_Decrypt(ByVal psText As String, ByVal psKey As String) As String
         Dim bKey(15) As Byte
         Dim bKeyText() As Byte = Encoding.UTF8.GetBytes(psKey)
+
+        If psText = "" Then Return ""
 
         Try
             For a = 0 To bKeyText.Length - 1
