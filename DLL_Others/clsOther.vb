@@ -13,11 +13,11 @@ Public Class clsOther
     ''' </summary>
     Public Function AES_Decrypt(ByVal psText As String, ByVal psKey As String) As String
         Dim bKey(15) As Byte
-        Dim bKeyText() As Byte = Encoding.UTF8.GetBytes(psKey)
 
         If psText = "" Then Return ""
 
         Try
+            Dim bKeyText() As Byte = Encoding.UTF8.GetBytes(psKey)
             For a = 0 To bKeyText.Length - 1
                 bKey(a Mod 16) = bKey(a Mod 16) Xor bKeyText(a)
             Next
