@@ -22,14 +22,16 @@ Public Class PatRcdTests
         Return cmdSQL
     End Function
 
+    Private Sub Exec(ByVal psSQL As String, ByVal ParamArray pValues() As Object)
+        Assert.True(New clsDB().bExNonQuery(Cmd(psSQL, pValues), False, "", "tcma"))
+    End Sub
+
     Private Sub Insert(ByVal psTable As String, ByVal ParamArray pValues() As Object)
-        Dim sParams As String = String.Join(", ", pValues.Select(Function(v, a) "@p" & a))
-        Assert.True(New clsDB().bExNonQuery(Cmd("INSERT INTO " & psTable & " VALUES (" & sParams & ")", pValues), False, "", "tcma"))
+        Exec("INSERT INTO " & psTable & " VALUES (" & String.Join(", ", pValues.Select(Function(v, a) "@p" & a)) & ")", pValues)
     End Sub
 
     Private Sub InsertPatient(ByVal psPatID As String, ByVal psChiName As String, ByVal psEngName As String, ByVal psSex As String)
-        Assert.True(New clsDB().bExNonQuery(Cmd("INSERT INTO patient VALUES (@p0, TO_BASE64(AES_ENCRYPT(@p1, @p4)), TO_BASE64(AES_ENCRYPT(@p2, @p4)), @p3)",
-                                                psPatID, psChiName, psEngName, psSex, sKey), False, "", "tcma"))
+        Exec("INSERT INTO patient VALUES (@p0, TO_BASE64(AES_ENCRYPT(@p1, @p4)), TO_BASE64(AES_ENCRYPT(@p2, @p4)), @p3)", psPatID, psChiName, psEngName, psSex, sKey)
     End Sub
 
     Private Function PatRcd(ByVal psPatID As String, Optional ByVal psLang As String = "en") As clsPatRcd
