@@ -356,8 +356,12 @@ Public Class clsPatRcd
         '捕d图放大预览
         Dim imgPic As Image = Nothing
         Try
+            ' An image needs its stream for as long as it lives, so the box gets a copy made
+            ' before the stream is closed.
             Using fs As New FileStream(psImgPath, FileMode.Open, FileAccess.Read)
-                imgPic = Image.FromStream(fs)
+                Using imgSrc As Image = Image.FromStream(fs)
+                    imgPic = New Bitmap(imgSrc)
+                End Using
             End Using
 
             pbImg.Image = imgPic
