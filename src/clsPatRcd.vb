@@ -323,17 +323,18 @@ Public Class clsPatRcd
 
                 If File.Exists(sTempPath) Then
                     fs = New FileStream(sTempPath, FileMode.Open, FileAccess.Read)
-                    imgPic = Image.FromStream(fs)
-
-                    Dim myCallback As New Image.GetThumbnailImageAbort(AddressOf ThumbnailCallback)
-                    imgPic = imgPic.GetThumbnailImage(frameSize, frameSize, myCallback, IntPtr.Zero)
+                    ' The stream and the full-size picture are released even when the file is not
+                    ' an image. The thumbnail is a separate image, so the list keeps it.
+                    Using fs
+                        Using imgFull As Image = Image.FromStream(fs)
+                            Dim myCallback As New Image.GetThumbnailImageAbort(AddressOf ThumbnailCallback)
+                            imgPic = imgFull.GetThumbnailImage(frameSize, frameSize, myCallback, IntPtr.Zero)
+                        End Using
+                    End Using
 
                     imgList.ImageSize = New Size(frameSize, frameSize)
                     ' The key uses the row index, so image "Img 3" belongs to row 3 of pdv.
                     imgList.Images.Add("Img " & a, imgPic)
-                    ' The thumbnail is a separate image, so closing the stream here does not
-                    ' affect the image stored in the list.
-                    fs.Close()
                 Else
                     imgList.ImageSize = New Size(frameSize, frameSize)
 
