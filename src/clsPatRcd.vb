@@ -90,6 +90,9 @@ Public Class clsPatRcd
             dbPres.Dispose()
             dbPrint.Dispose()
             dbPatContact.Dispose()
+            dbYear.Dispose()
+            dbDay.Dispose()
+            dbMassage.Dispose()
         Catch ex As Exception
             EL.errLog(ex)
         End Try
