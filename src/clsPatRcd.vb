@@ -425,7 +425,6 @@ Public Class clsPatRcd
 #Region "Patient Record - Record List (Re-Print)"
     Public Sub refreshPrint(psRegID As String, pgrdPrintLog As DataGridView, pcmbPrintRpt As ComboBox)
         Dim dbPrintRpt As clsDB
-        Dim drPrtRpt As DataRow = Nothing
 
         Try
 
@@ -459,12 +458,9 @@ Public Class clsPatRcd
 
             dbPrintRpt = New clsDB(clsSQL.ucConsultation_RefreshRptList)
 
-            Dim dtPrt As DataTable = dbPrintRpt.DataTable
-            Dim dtPrtLog As New DataTable("Report")
-
             pcmbPrintRpt.DisplayMember = "rptType_name_" & msLang
             pcmbPrintRpt.ValueMember = "rptType_id"
-            pcmbPrintRpt.DataSource = dtPrt
+            pcmbPrintRpt.DataSource = dbPrintRpt.DataTable
 
         Catch ex As Exception
             EL.errLog(ex)
