@@ -295,16 +295,10 @@ Public Class clsPatRcd
     End Function
 
     Public Function imgListFetchPicture(pdv As DataView, resourceImage As Image) As ImageList
-        Dim fs As FileStream = Nothing
         Dim imgList As New ImageList()
         Dim imgPic As Image = Nothing
-        Dim imgSize As New Size()
-        Dim grp As Graphics = Nothing
         ' GetThumbnailImage forces every picture into a 72x72 square, so aspect ratio is not kept.
         Dim frameSize As Integer = 72
-
-        Dim width As Integer = 0
-        Dim height As Integer = 0
 
         Dim sTempPath As String = ""
 
@@ -325,10 +319,9 @@ Public Class clsPatRcd
                 pdv.Item(a)("imgDtl_path") = sTempPath
 
                 If File.Exists(sTempPath) Then
-                    fs = New FileStream(sTempPath, FileMode.Open, FileAccess.Read)
                     ' The stream and the full-size picture are released even when the file is not
                     ' an image. The thumbnail is a separate image, so the list keeps it.
-                    Using fs
+                    Using fs As New FileStream(sTempPath, FileMode.Open, FileAccess.Read)
                         Using imgFull As Image = Image.FromStream(fs)
                             Dim myCallback As New Image.GetThumbnailImageAbort(AddressOf ThumbnailCallback)
                             imgPic = imgFull.GetThumbnailImage(frameSize, frameSize, myCallback, IntPtr.Zero)
