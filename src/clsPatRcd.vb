@@ -34,8 +34,8 @@ Public Class clsPatRcd
     Private msLang As String = "tc"
     Private miGuard As String = 0
 
-    Sub New(ByVal msLang As String, ByVal piGuard As Integer)
-        Me.msLang = msLang
+    Sub New(ByVal psLang As String, ByVal piGuard As Integer)
+        msLang = psLang
         miGuard = piGuard
     End Sub
 
@@ -195,17 +195,17 @@ Public Class clsPatRcd
             ' An empty result gets one in-memory placeholder row with localized "No record" text
             ' and reg_id "". Callers must treat reg_id "" as no record.
             If dbPatRcd.DataView.Count = 0 Then
-                Dim a As DataRow = dbPatRcd.DataTable.NewRow
+                Dim drNewRow As DataRow = dbPatRcd.DataTable.NewRow
                 Select Case msLang
                     Case "sc"
-                        a.Item("reg_dt") = "没有纪录"
+                        drNewRow.Item("reg_dt") = "没有纪录"
                     Case "en"
-                        a.Item("reg_dt") = "No record"
+                        drNewRow.Item("reg_dt") = "No record"
                     Case Else
-                        a.Item("reg_dt") = "沒有紀錄"
+                        drNewRow.Item("reg_dt") = "沒有紀錄"
                 End Select
-                a.Item("reg_id") = ""
-                dbPatRcd.DataTable.Rows.Add(a)
+                drNewRow.Item("reg_id") = ""
+                dbPatRcd.DataTable.Rows.Add(drNewRow)
             End If
 
             Return dbPatRcd.DataView
@@ -465,14 +465,14 @@ Public Class clsPatRcd
         dbPrint.updateDataSet()
     End Sub
 
-    Public Sub selectPrint(piRptVal As String, lblPrintTot As Label)
+    Public Sub selectPrint(psRptVal As String, lblPrintTot As Label)
         Try
 
-            If piRptVal <> "" Then
+            If psRptVal <> "" Then
 
                 ' The value is inserted unquoted, so it must be numeric text. An empty value
                 ' leaves the previous filter and total unchanged.
-                dbPrint.DataView.RowFilter = "rptType_id = " & piRptVal & ""
+                dbPrint.DataView.RowFilter = "rptType_id = " & psRptVal & ""
 
                 lblPrintTot.Text = dbPrint.DataView.Count
 
