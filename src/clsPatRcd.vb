@@ -32,7 +32,7 @@ Public Class clsPatRcd
     Private dblPackWeight As Double = 0
 
     Private msLang As String = "tc"
-    Private miGuard As String = 0
+    Private miGuard As Integer = 0
 
     Sub New(ByVal psLang As String, ByVal piGuard As Integer)
         msLang = psLang
@@ -130,7 +130,7 @@ Public Class clsPatRcd
     ''' the labels are left unchanged.
     ''' </summary>
     Public Function refreshPatInfo(pPatNamelbl As Label, pVisitCountlbl As Label, Optional sDBType As String = "0") As String
-        Dim dbPatInfo As New clsDB
+        Dim dbPatInfo As clsDB
         Dim sPatName As String = ""
 
         Try
@@ -408,7 +408,7 @@ Public Class clsPatRcd
 
 
         ' Narrows to one dispensing round of one prescription. Call dvFetchDispensing first.
-        dbDispense.DataView.RowFilter = "pres_id = '" & psPresID & "' AND dispense_no = " & piDisNo & ""
+        dbDispense.DataView.RowFilter = "pres_id = '" & psPresID & "' AND dispense_no = " & piDisNo
 
         Return dbDispense.DataView
     End Function
@@ -472,7 +472,7 @@ Public Class clsPatRcd
 
                 ' The value is inserted unquoted, so it must be numeric text. An empty value
                 ' leaves the previous filter and total unchanged.
-                dbPrint.DataView.RowFilter = "rptType_id = " & psRptVal & ""
+                dbPrint.DataView.RowFilter = "rptType_id = " & psRptVal
 
                 lblPrintTot.Text = dbPrint.DataView.Count
 
