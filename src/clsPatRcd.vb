@@ -350,7 +350,7 @@ Public Class clsPatRcd
     End Function
 
     Public Sub selectImage(psImgPath As String, pbImg As PictureBox)
-        '捕d图放大预览
+        ' Shows the chosen picture enlarged in the preview box.
         Dim imgPic As Image = Nothing
         Try
             ' An image needs its stream for as long as it lives, so the box gets a copy made
